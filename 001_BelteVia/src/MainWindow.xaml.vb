@@ -1,0 +1,9 @@
+Imports JakMathLib
+Imports JakUtils
+
+Class MainWindow
+    ''' <summary>
+    ''' Starts as Nothing. As a field, not a property, WPF bindings cannot target it.
+    ''' </summary>
+    Public EventLogStr As String
+End Class
