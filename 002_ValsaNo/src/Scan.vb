@@ -1,4 +1,4 @@
-Imports ValrelioMathLib
+Imports JakMathLib
 
 ''' <summary>
 ''' Each parse works on a fresh Scan and copies it onto this instance only at the end, so a line
@@ -453,7 +453,7 @@ Public Class Scan
     Private Function GetAbsuluteFromRelative(Point As Point2D) As Point3D
         Dim p As New Point3D
         Dim a As Double
-        a = ValrelioMathLib.BearingToAngle(DegRad(iHeading + 90))
+        a = JakMathLib.BearingToAngle(DegRad(iHeading + 90))
         p = RangeBearing(iOrigin, Point.X, a)
         p.Z = iOrigin.Z - Point.Y
         Return p
