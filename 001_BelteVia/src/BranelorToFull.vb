@@ -55,7 +55,7 @@ Public Class BranelorToFull
                 strOutLine = "Date,Time,KP,Easting,Northing,Elevation,Heading,DeltaX,DeltaY,NoSection,NoPoint,PointX,PointY,PointZ" & Chr(13) & Chr(10)
                 StrFull.Write(strOutLine)
                 For i = 1 To NumLines - 1
-                    CurrentScan = ParseBranelor(StrCsv.ReadLine())
+                    CurrentScan = ParseLine(StrCsv.ReadLine())
                     If (CurrentScan.IsParsed) Then
                         For PointLine = 0 To CurrentScan.NoPoints - 1
                             PointLocal = CType(CurrentScan.Points.Item(PointLine), Point2D)
@@ -104,5 +104,12 @@ Public Class BranelorToFull
             End Using
         End Using
     End Sub
+
+    ''' <summary>
+    ''' Parses one input line as BRANELOR CSV; LorvatorToFull overrides it for Lorvator TXT.
+    ''' </summary>
+    Friend Overridable Function ParseLine(ByVal InputLine As String) As ParsedScan
+        Return ParseBranelor(InputLine)
+    End Function
 
 End Class
