@@ -6,7 +6,7 @@ Imports System.Windows.Media.Imaging
 ''' <summary>
 ''' Interaction logic for MainWindow.xaml
 ''' </summary>
-Public Class MainWindow
+Partial Public Class MainWindow
 
     Dim SelCsv As String
     Dim SelXyz As String

@@ -1,7 +1,7 @@
 Imports JakMathLib
 Imports JakUtils
 
-Class MainWindow
+Partial Class MainWindow
     ''' <summary>
     ''' Starts as Nothing. As a field, not a property, WPF bindings cannot target it.
     ''' </summary>
