@@ -117,8 +117,8 @@ Public Class Scan
     End Property
 
     ''' <summary>
-    ''' Both adjacent points use the same horizontal offset of minus half the diameter and differ
-    ''' only in the vertical value; diameter 0.6 gives -0.3.
+    ''' The adjacent points lie half the diameter either side of the origin, the left one at minus
+    ''' and the right one at plus; diameter 0.6 gives -0.3 and 0.3.
     ''' </summary>
     Public ReadOnly Property AdjacentLeftAbsolute As Point3D
         Get
@@ -128,7 +128,7 @@ Public Class Scan
 
     Public ReadOnly Property AdjacentRightAbsolute As Point3D
         Get
-            Return GetAbsuluteFromRelative(New Point2D(-(iDiam / 2), iAdjSb.Y))
+            Return GetAbsuluteFromRelative(New Point2D(iDiam / 2, iAdjSb.Y))
         End Get
     End Property
 
@@ -459,10 +459,8 @@ Public Class Scan
         Return p
     End Function
 
-    ''' <summary>
-    ''' Time is not among the copied fields.
-    ''' </summary>
     Private Function TempToScan(TempScan As Scan) As Boolean
+        iTime = TempScan.iTime
         iAdjSb = TempScan.iAdjSb
         iCenter = TempScan.iCenter
         iDiam = TempScan.iDiam
