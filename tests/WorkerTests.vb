@@ -6,6 +6,7 @@ Imports Xunit
 ''' Drives each worker as MainWindow's BtConvert_Click does and reads the files it writes.
 ''' </summary>
 Public Class WorkerTests
+    Implements IDisposable
     ' Header, a line with an unreadable origin X, then heading 90 with two pairs; Z 12.5 is negated.
     Private Const BranelorCsv As String = "Date,Time,KP,X,Y,Z,Heading,Count,Pairs" & vbCrLf &
         "2024-01-02,10:20:31,1.6,abc,2000,12.5,90,1,1,0.5" & vbCrLf &
@@ -35,6 +36,10 @@ Public Class WorkerTests
         Assert.Null(Completed.Error)
         Return Completed.Result
     End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        IO.Directory.Delete(Folder, True)
+    End Sub
 
     Private Function Output(Name As String) As String
         Return IO.File.ReadAllText(IO.Path.Combine(Folder, Name))
