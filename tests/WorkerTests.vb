@@ -49,8 +49,8 @@ Public Class WorkerTests
     Public Sub BranelorToFullWritesRowsOfParsedLinesOnly()
         Assert.Equal(True, Run(New BranelorToFull, BranelorCsv, "NO"))
         Assert.Equal("Date,Time,KP,Easting,Northing,Elevation,Heading,DeltaX,DeltaY,NoSection,NoPoint,PointX,PointY,PointZ" & vbCrLf &
-                     "2024-01-02,10:20:30,1.500,1000.000,2000.000,-12.500,90.000,1.000,0.500,2,1,1.000,0.000,-0.500" & vbCrLf &
-                     "2024-01-02,10:20:30,1.500,1000.000,2000.000,-12.500,90.000,2.000,1.500,2,2,2.000,0.000,-1.500" & vbCrLf,
+                     "2024-01-02,10:20:30,1.500,1000.000,2000.000,-12.500,90.000,1.000,0.500,2,1,1000.000,1999.000,-13.000" & vbCrLf &
+                     "2024-01-02,10:20:30,1.500,1000.000,2000.000,-12.500,90.000,2.000,1.500,2,2,1000.000,1998.000,-14.000" & vbCrLf,
                      Output("out.xyz"))
     End Sub
 
@@ -63,7 +63,7 @@ Public Class WorkerTests
     <Fact>
     Public Sub LorvatorToFullSplitsDateTimeAndKeepsZ()
         Assert.Equal(True, Run(New LorvatorToFull, LorvatorTxt, "NO"))
-        Assert.Equal("20240102,102030,1.500,1000.000,2000.000,12.500,90.000,1.000,0.500,1,1,1.000,0.000,-0.500",
+        Assert.Equal("20240102,102030,1.500,1000.000,2000.000,12.500,90.000,1.000,0.500,1,1,1000.000,1999.000,12.000",
                      Output("out.xyz").Split(vbCrLf)(1))
     End Sub
 

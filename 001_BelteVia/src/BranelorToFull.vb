@@ -57,6 +57,8 @@ Public Class BranelorToFull
                 For i = 1 To NumLines - 1
                     CurrentScan = ParseLine(StrCsv.ReadLine())
                     If (CurrentScan.IsParsed) Then
+                        ScanHeading = CurrentScan.Heading
+                        Origin2D = CurrentScan.Origin
                         For PointLine = 0 To CurrentScan.NoPoints - 1
                             PointLocal = CType(CurrentScan.Points.Item(PointLine), Point2D)
                             BearingGlobal = ScanHeading + 90.0#
