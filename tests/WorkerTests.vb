@@ -54,6 +54,32 @@ Public Class WorkerTests
                      Output("out.xyz"))
     End Sub
 
+    ''' <summary>
+    ''' Runs DoWork on the calling thread with a cancel already asked, so it is seen after the first line.
+    ''' </summary>
+    Private Class CancelledFull
+        Inherits BranelorToFull
+        Public Function RunCancelled(Arguments As String()) As DoWorkEventArgs
+            Dim e As New DoWorkEventArgs(Arguments)
+            WorkerReportsProgress = True
+            WorkerSupportsCancellation = True
+            CancelAsync()
+            OnDoWork(e)
+            Return e
+        End Function
+    End Class
+
+    <Fact>
+    Public Sub CancelledBranelorToFullStopsAfterTheCurrentLine()
+        Dim Result As DoWorkEventArgs
+        IO.File.WriteAllText(IO.Path.Combine(Folder, "in.txt"), BranelorCsv)
+        Result = New CancelledFull().RunCancelled(New String() {IO.Path.Combine(Folder, "in.txt"), IO.Path.Combine(Folder, "out.xyz"), "NO"})
+        Assert.True(Result.Cancel)
+        Assert.Equal(False, Result.Result)
+        ' The first data line does not parse, so only the header is written before the stop.
+        Assert.Equal(1, Output("out.xyz").Split(vbCrLf, StringSplitOptions.RemoveEmptyEntries).Length)
+    End Sub
+
     <Fact>
     Public Sub MissingInputGivesFalseAndNoOutput()
         Assert.Equal(False, Run(New BranelorToFull, Nothing, "NO"))

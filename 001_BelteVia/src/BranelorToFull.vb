@@ -96,6 +96,7 @@ Public Class BranelorToFull
                         e.Cancel = True
                         e.Result = False
                         ReportProgress(100, "Cancelled.")
+                        Exit For
                     End If
                 Next
                 ' Result stays False after a cancel, so the completed handler shows the error

@@ -78,6 +78,7 @@ Public Class BranelorToXYZ
                         e.Cancel = True
                         e.Result = False
                         ReportProgress(100, "Cancelled.")
+                        Exit For
                     End If
                 Next
                 StrDxf?.Write("0" & LineEnd & "ENDSEC" & LineEnd & "0" & LineEnd & "EOF" & LineEnd)
