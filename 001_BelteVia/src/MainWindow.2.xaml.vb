@@ -95,7 +95,8 @@ Partial Public Class MainWindow
                 InCsvPath.Background = BackGroundColorError
             End If
         Else
-            IsCsvOk = False
+            ' A cancelled dialog keeps the box as it is, so its flag and colour follow its text again.
+            InputFileChanged()
         End If
     End Sub
 
