@@ -451,6 +451,8 @@ Module Functions
             iScan.NoPoints = 0
         Catch ex As OverflowException
             iScan.NoPoints = 0
+        Catch ex As Exception
+            iScan.NoPoints = 0
         End Try
 
         'now parse in all the points even if the number of points contains bogus data
