@@ -108,9 +108,8 @@ Partial Public Class MainWindow
         Dim SelInfo As IO.FileInfo
         If (IsCsvOk) Then
             InfoIn = New IO.FileInfo(SelCsv)
-            ' Swaps the last three characters of the input name for "xyz", so "scan.csv" becomes
-            ' "scan.xyz".
-            DefName = InfoIn.Name.Substring(0, InfoIn.Name.Length - 3) & "xyz"
+            ' Swaps the extension of the input name for ".xyz", so "scan.csv" becomes "scan.xyz".
+            DefName = IO.Path.ChangeExtension(InfoIn.Name, "xyz")
         Else
             DefName = "output.xyz"
         End If
@@ -156,10 +155,11 @@ Partial Public Class MainWindow
     End Sub
 
     ''' <summary>
-    ''' A typed output path is accepted only if no file exists there yet; its folder is not checked.
+    ''' A typed output path is accepted only if it is not empty and no file exists there yet; its folder
+    ''' is not checked.
     ''' </summary>
     Private Sub OutputFileChanged() Handles OutXyzPath.TextChanged
-        If (IO.File.Exists(OutXyzPath.Text)) Then
+        If (IO.File.Exists(OutXyzPath.Text) Or OutXyzPath.Text = "") Then
             IsXyzOk = False
             OutXyzPath.Background = BackGroundColorError
         Else
