@@ -25,9 +25,8 @@ Public Class BranelorToFull
         Dim PointLocal As Point2D
         Dim i As Integer
         Dim CurrentScan As ParsedScan
-        Dim PointGlobal As Point2D
-        Dim OriginLocal As New Point3D
-        Dim Origin2D As New Point3D
+        Dim PointGlobal As New Point3D
+        Dim ScanOrigin As New Point3D
         Dim AngleLocal As Double
         Dim BearingGlobal As Double
         Dim PointLine As Integer
@@ -58,12 +57,12 @@ Public Class BranelorToFull
                     CurrentScan = ParseLine(StrCsv.ReadLine())
                     If (CurrentScan.IsParsed) Then
                         ScanHeading = CurrentScan.Heading
-                        Origin2D = CurrentScan.Origin
+                        ScanOrigin = CurrentScan.Origin
                         For PointLine = 0 To CurrentScan.NoPoints - 1
                             PointLocal = CType(CurrentScan.Points.Item(PointLine), Point2D)
                             BearingGlobal = ScanHeading + 90.0#
                             AngleLocal = BearingToAngle(DegRad(BearingGlobal))
-                            OriginLocal = RangeBearing(Origin2D, PointLocal.X, AngleLocal)
+                            PointGlobal = RangeBearing(ScanOrigin, PointLocal.X, AngleLocal)
                             strOutLine = CurrentScan.DateString & ","
                             strOutLine = strOutLine & CurrentScan.TimeString & ","
                             strOutLine = strOutLine & CurrentScan.KP.ToString("0.000", CultGbTime) & ","
@@ -77,11 +76,11 @@ Public Class BranelorToFull
                             ' parse leave gaps in the numbering; point numbers start at 1.
                             strOutLine = strOutLine & i & ","
                             strOutLine = strOutLine & PointLine + 1 & ","
-                            strOutLine = strOutLine & OriginLocal.X.ToString("0.000", CultGbTime) & ","
-                            strOutLine = strOutLine & OriginLocal.Y.ToString("0.000", CultGbTime) & ","
-                            ' PointZ is Origin2D.Z minus the local Y, so a larger Y gives a lower
+                            strOutLine = strOutLine & PointGlobal.X.ToString("0.000", CultGbTime) & ","
+                            strOutLine = strOutLine & PointGlobal.Y.ToString("0.000", CultGbTime) & ","
+                            ' PointZ is ScanOrigin.Z minus the local Y, so a larger Y gives a lower
                             ' Z.
-                            strOutLine = strOutLine & (Origin2D.Z - PointLocal.Y).ToString("0.000", CultGbTime) & Chr(13) & Chr(10)
+                            strOutLine = strOutLine & (ScanOrigin.Z - PointLocal.Y).ToString("0.000", CultGbTime) & Chr(13) & Chr(10)
                             StrFull.Write(strOutLine)
                         Next
                     End If

@@ -55,7 +55,7 @@ Public Class BranelorToXYZ
                     CurrentScan = ParseLine(StrCsv.ReadLine())
                     If (CurrentScan.IsParsed) Then
                         ' Point.X is a range along heading + 90 and Point.Y is measured down from
-                        ' the origin Z, as in Scan.GetAbsuluteFromRelative of ValsaNo.
+                        ' the origin Z, as in Scan.GetAbsoluteFromRelative of ValsaNo.
                         AngleLocal = BearingToAngle(DegRad(CurrentScan.Heading + 90.0#))
                         For PointLine = 0 To CurrentScan.NoPoints - 1
                             PointLocal = CType(CurrentScan.Points.Item(PointLine), Point2D)

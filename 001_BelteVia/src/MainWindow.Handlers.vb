@@ -233,7 +233,7 @@ Partial Public Class MainWindow
     ''' <summary>
     ''' All four workers share this handler, so the bar shows whichever one is reporting.
     ''' </summary>
-    Private Sub Lorvator2XyzProgress(sender As Object, e As System.ComponentModel.ProgressChangedEventArgs) Handles lorvator2xyz.ProgressChanged, lorvator2full.ProgressChanged, branelor2xyz.ProgressChanged, branelor2full.ProgressChanged
+    Private Sub WorkerProgress(sender As Object, e As System.ComponentModel.ProgressChangedEventArgs) Handles lorvator2xyz.ProgressChanged, lorvator2full.ProgressChanged, branelor2xyz.ProgressChanged, branelor2full.ProgressChanged
         PgbConvert.Value = e.ProgressPercentage
     End Sub
 
@@ -241,7 +241,7 @@ Partial Public Class MainWindow
     ''' Result is read only after Error and Cancelled are ruled out, because reading it on a failed
     ''' run throws.
     ''' </summary>
-    Public Sub Lorvator2XyzCompleted(ByVal sender As Object, ByVal e As RunWorkerCompletedEventArgs) Handles lorvator2xyz.RunWorkerCompleted, lorvator2full.RunWorkerCompleted, branelor2xyz.RunWorkerCompleted, branelor2full.RunWorkerCompleted
+    Public Sub WorkerCompleted(ByVal sender As Object, ByVal e As RunWorkerCompletedEventArgs) Handles lorvator2xyz.RunWorkerCompleted, lorvator2full.RunWorkerCompleted, branelor2xyz.RunWorkerCompleted, branelor2full.RunWorkerCompleted
         If (e.Error IsNot Nothing) Then
             MessageBox.Show(My.Resources.MsgErrorGeneral, My.Resources.MsgTitleError, MessageBoxButton.OK, MessageBoxImage.Error)
         ElseIf (e.Cancelled) Then

@@ -112,7 +112,7 @@ Public Class Scan
 
     Public ReadOnly Property CenterPipeAbsolute As Point3D
         Get
-            Return GetAbsuluteFromRelative(iCenter)
+            Return GetAbsoluteFromRelative(iCenter)
         End Get
     End Property
 
@@ -122,13 +122,13 @@ Public Class Scan
     ''' </summary>
     Public ReadOnly Property AdjacentLeftAbsolute As Point3D
         Get
-            Return GetAbsuluteFromRelative(New Point2D(-(iDiam / 2), iAdjSb.X))
+            Return GetAbsoluteFromRelative(New Point2D(-(iDiam / 2), iAdjSb.X))
         End Get
     End Property
 
     Public ReadOnly Property AdjacentRightAbsolute As Point3D
         Get
-            Return GetAbsuluteFromRelative(New Point2D(iDiam / 2, iAdjSb.Y))
+            Return GetAbsoluteFromRelative(New Point2D(iDiam / 2, iAdjSb.Y))
         End Get
     End Property
 
@@ -154,7 +154,7 @@ Public Class Scan
     Public Function ParseBranelor(InputLine As String, DateFormat As String, TimeFormat As String) As Boolean
         Dim TempScan As New Scan
         ' Numbers and dates are read with en-GB rules, so the decimal separator must be a period.
-        Dim ee = New Globalization.CultureInfo("en-GB")
+        Dim culture = New Globalization.CultureInfo("en-GB")
 
         TempScan.iIsParsed = False
         TempScan.iPoints = New Collections.ObjectModel.Collection(Of Point3D)
@@ -165,7 +165,7 @@ Public Class Scan
             ' space, then TimeFormat.
             Dim sdate = fields(0) & " " & fields(1)
             Try
-                TempScan.iTime = DateTime.ParseExact(sdate, DateFormat & " " & TimeFormat, ee)
+                TempScan.iTime = DateTime.ParseExact(sdate, DateFormat & " " & TimeFormat, culture)
             Catch ex As ArgumentNullException
                 TempScan.iTime = DateTime.Now
                 ' Exit Function returns False here, and the fresh Scan is discarded.
@@ -178,7 +178,7 @@ Public Class Scan
             Try
                 ' An unreadable progressive or heading falls back to 0 and does not stop the
                 ' parse.
-                TempScan.iProgressive = Double.Parse(fields(2), ee)
+                TempScan.iProgressive = Double.Parse(fields(2), culture)
             Catch ex As ArgumentNullException
                 TempScan.iProgressive = 0
             Catch ex As FormatException
@@ -192,7 +192,7 @@ Public Class Scan
             Dim z As Double, zok As Boolean
 
             Try
-                x = Double.Parse(fields(3), ee)
+                x = Double.Parse(fields(3), culture)
                 xok = True
             Catch ex As ArgumentNullException
                 x = 0
@@ -206,7 +206,7 @@ Public Class Scan
             End Try
 
             Try
-                y = Double.Parse(fields(4), ee)
+                y = Double.Parse(fields(4), culture)
                 yok = True
             Catch ex As ArgumentNullException
                 y = 0
@@ -220,7 +220,7 @@ Public Class Scan
             End Try
 
             Try
-                z = Double.Parse(fields(5), ee)
+                z = Double.Parse(fields(5), culture)
                 zok = True
             Catch ex As ArgumentNullException
                 z = 0
@@ -237,7 +237,7 @@ Public Class Scan
             TempScan.iOrigin = New Point3D(x, y, -z)
 
             Try
-                TempScan.iHeading = Double.Parse(fields(6), ee)
+                TempScan.iHeading = Double.Parse(fields(6), culture)
             Catch ex As ArgumentNullException
                 TempScan.iHeading = 0
             Catch ex As FormatException
@@ -256,7 +256,7 @@ Public Class Scan
                     ' n runs 8 and 10, and field 12 is never read.
                     For n = 8 To fields.Count - 2 Step 2
                         Try
-                            x = Double.Parse(fields(n), ee)
+                            x = Double.Parse(fields(n), culture)
                         Catch ex As ArgumentNullException
                             x = Double.NaN
                         Catch ex As FormatException
@@ -265,7 +265,7 @@ Public Class Scan
                             x = Double.NaN
                         End Try
                         Try
-                            y = Double.Parse(fields(n + 1), ee)
+                            y = Double.Parse(fields(n + 1), culture)
                         Catch ex As ArgumentNullException
                             y = Double.NaN
                         Catch ex As FormatException
@@ -305,19 +305,19 @@ Public Class Scan
     ''' </summary>
     Public Function ParseSnam(InputLine As String) As Boolean
         Dim TempScan As New Scan
-        Dim ee = New Globalization.CultureInfo("en-GB")
+        Dim culture = New Globalization.CultureInfo("en-GB")
 
         TempScan.iIsParsed = False
         TempScan.iPoints = New Collections.ObjectModel.Collection(Of Point3D)
 
         If InputLine.Count(Function(x) x = " ") = 7 Then
-            Dim f = InputLine.Split(" ")
+            Dim tokens = InputLine.Split(" ")
             ' At least one comma is required, so there are always two or more values and at least
             ' one possible pair.
-            If f(7).Count(Function(x) x = ",") > 0 Then
-                Dim fields = f(7).Split(",")
+            If tokens(7).Count(Function(x) x = ",") > 0 Then
+                Dim fields = tokens(7).Split(",")
                 Try
-                    TempScan.iTime = DateTime.ParseExact(f(4), "yyyyMMddHHmmss", ee)
+                    TempScan.iTime = DateTime.ParseExact(tokens(4), "yyyyMMddHHmmss", culture)
                 Catch ex As ArgumentNullException
                     TempScan.iTime = DateTime.Now
                     Exit Function
@@ -327,7 +327,7 @@ Public Class Scan
                 End Try
 
                 Try
-                    TempScan.iProgressive = Double.Parse(f(0), ee)
+                    TempScan.iProgressive = Double.Parse(tokens(0), culture)
                 Catch ex As ArgumentNullException
                     TempScan.iProgressive = 0
                 Catch ex As FormatException
@@ -341,7 +341,7 @@ Public Class Scan
                 Dim z As Double, zok As Boolean
 
                 Try
-                    x = Double.Parse(f(1), ee)
+                    x = Double.Parse(tokens(1), culture)
                     xok = True
                 Catch ex As ArgumentNullException
                     x = 0
@@ -355,7 +355,7 @@ Public Class Scan
                 End Try
 
                 Try
-                    y = Double.Parse(f(2), ee)
+                    y = Double.Parse(tokens(2), culture)
                     yok = True
                 Catch ex As ArgumentNullException
                     y = 0
@@ -369,7 +369,7 @@ Public Class Scan
                 End Try
 
                 Try
-                    z = Double.Parse(f(3), ee)
+                    z = Double.Parse(tokens(3), culture)
                     zok = True
                 Catch ex As ArgumentNullException
                     z = 0
@@ -386,7 +386,7 @@ Public Class Scan
                 TempScan.iOrigin = New Point3D(x, y, z)
 
                 Try
-                    TempScan.iHeading = Double.Parse(f(5), ee)
+                    TempScan.iHeading = Double.Parse(tokens(5), culture)
                 Catch ex As ArgumentNullException
                     TempScan.iHeading = 0
                 Catch ex As FormatException
@@ -402,7 +402,7 @@ Public Class Scan
                         ' Pairs start at index 0; an odd trailing value is ignored.
                         For n = 0 To fields.Count - 2 Step 2
                             Try
-                                x = Double.Parse(fields(n), ee)
+                                x = Double.Parse(fields(n), culture)
                             Catch ex As ArgumentNullException
                                 x = Double.NaN
                             Catch ex As FormatException
@@ -413,7 +413,7 @@ Public Class Scan
                                 x = Double.NaN
                             End Try
                             Try
-                                y = Double.Parse(fields(n + 1), ee)
+                                y = Double.Parse(fields(n + 1), culture)
                             Catch ex As ArgumentNullException
                                 y = Double.NaN
                             Catch ex As FormatException
@@ -450,7 +450,7 @@ Public Class Scan
     ''' Point.X is a range from the origin along heading plus 90. Point.Y is measured downward from
     ''' the origin Z: origin Z 10 and Y 1.5 give Z 8.5.
     ''' </summary>
-    Private Function GetAbsuluteFromRelative(Point As Point2D) As Point3D
+    Private Function GetAbsoluteFromRelative(Point As Point2D) As Point3D
         Dim p As New Point3D
         Dim a As Double
         a = JakMathLib.BearingToAngle(DegRad(iHeading + 90))
