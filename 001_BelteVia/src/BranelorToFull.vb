@@ -25,8 +25,8 @@ Public Class BranelorToFull
         Dim PointLocal As Point2D
         Dim i As Integer
         Dim CurrentScan As ParsedScan
-        Dim PointGlobal As New Point3D
-        Dim ScanOrigin As New Point3D
+        Dim PointGlobal As Point3D
+        Dim ScanOrigin As Point3D
         Dim AngleLocal As Double
         Dim BearingGlobal As Double
         Dim PointLine As Integer
@@ -51,7 +51,7 @@ Public Class BranelorToFull
                 ' NumLines - 1 lines.
                 StrCsv.ReadLine()
                 ' Each line ends with an explicit CR LF, whatever the platform default.
-                strOutLine = "Date,Time,KP,Easting,Northing,Elevation,Heading,DeltaX,DeltaY,NoSection,NoPoint,PointX,PointY,PointZ" & Chr(13) & Chr(10)
+                strOutLine = "Date,Time,KP,Easting,Northing,Elevation,Heading,DeltaX,DeltaY,NoSection,NoPoint,PointX,PointY,PointZ" & vbCrLf
                 StrFull.Write(strOutLine)
                 For i = 1 To NumLines - 1
                     CurrentScan = ParseLine(StrCsv.ReadLine())
@@ -60,7 +60,7 @@ Public Class BranelorToFull
                         ScanOrigin = CurrentScan.Origin
                         For PointLine = 0 To CurrentScan.NoPoints - 1
                             PointLocal = CType(CurrentScan.Points.Item(PointLine), Point2D)
-                            BearingGlobal = ScanHeading + 90.0#
+                            BearingGlobal = ScanHeading + 90
                             AngleLocal = BearingToAngle(DegRad(BearingGlobal))
                             PointGlobal = RangeBearing(ScanOrigin, PointLocal.X, AngleLocal)
                             strOutLine = CurrentScan.DateString & ","
@@ -80,13 +80,13 @@ Public Class BranelorToFull
                             strOutLine = strOutLine & PointGlobal.Y.ToString("0.000", CultGbTime) & ","
                             ' PointZ is ScanOrigin.Z minus the local Y, so a larger Y gives a lower
                             ' Z.
-                            strOutLine = strOutLine & (ScanOrigin.Z - PointLocal.Y).ToString("0.000", CultGbTime) & Chr(13) & Chr(10)
+                            strOutLine = strOutLine & (ScanOrigin.Z - PointLocal.Y).ToString("0.000", CultGbTime) & vbCrLf
                             StrFull.Write(strOutLine)
                         Next
                     End If
                     ' For example, i = 50 with NumLines = 200 gives 25. A report is sent only when
                     ' the value rises, so there are about 100 reports however long the file is.
-                    ProgressPercent = CInt(Math.Round((((CDbl(i) / CDbl(NumLines)) * 100.0#)), 0))
+                    ProgressPercent = CInt(Math.Round(i / NumLines * 100, 0))
                     If (ProgressPercent > ProgressLast) Then
                         ReportProgress(ProgressPercent)
                         ProgressLast = ProgressPercent

@@ -18,7 +18,6 @@ Public Class BranelorToXYZ
         Dim StrOutFile As String
         Dim StrDxfFile As String
         Dim CultGbTime As CultureInfo
-        Dim LineEnd As String
         Dim ProgressPercent As Integer
         Dim ProgressLast As Integer
         Dim PointLocal As Point2D
@@ -44,11 +43,10 @@ Public Class BranelorToXYZ
             Exit Sub
         End If
         CultGbTime = CultureInfo.CreateSpecificCulture("en-GB")
-        LineEnd = Chr(13) & Chr(10)
         ProgressLast = 0
         Using StrCsv = New IO.StreamReader(StrPosFile)
             Using StrXyz = New IO.StreamWriter(StrOutFile), StrDxf = If(StrDxfFile Is Nothing, Nothing, New IO.StreamWriter(StrDxfFile))
-                StrDxf?.Write("0" & LineEnd & "SECTION" & LineEnd & "2" & LineEnd & "ENTITIES" & LineEnd)
+                StrDxf?.Write("0" & vbCrLf & "SECTION" & vbCrLf & "2" & vbCrLf & "ENTITIES" & vbCrLf)
                 ' The first input line is skipped as a header.
                 StrCsv.ReadLine()
                 For i = 1 To NumLines - 1
@@ -56,7 +54,7 @@ Public Class BranelorToXYZ
                     If (CurrentScan.IsParsed) Then
                         ' Point.X is a range along heading + 90 and Point.Y is measured down from
                         ' the origin Z, as in Scan.GetAbsoluteFromRelative of ValsaNo.
-                        AngleLocal = BearingToAngle(DegRad(CurrentScan.Heading + 90.0#))
+                        AngleLocal = BearingToAngle(DegRad(CurrentScan.Heading + 90))
                         For PointLine = 0 To CurrentScan.NoPoints - 1
                             PointLocal = CType(CurrentScan.Points.Item(PointLine), Point2D)
                             PointGlobal = RangeBearing(CurrentScan.Origin, PointLocal.X, AngleLocal)
@@ -64,12 +62,12 @@ Public Class BranelorToXYZ
                             StrX = PointGlobal.X.ToString("0.000", CultGbTime)
                             StrY = PointGlobal.Y.ToString("0.000", CultGbTime)
                             StrZ = PointGlobal.Z.ToString("0.000", CultGbTime)
-                            StrXyz.Write(StrX & "," & StrY & "," & StrZ & LineEnd)
+                            StrXyz.Write(StrX & "," & StrY & "," & StrZ & vbCrLf)
                             ' One POINT on layer 0, one code or value a line.
-                            StrDxf?.Write("0" & LineEnd & "POINT" & LineEnd & "8" & LineEnd & "0" & LineEnd & "10" & LineEnd & StrX & LineEnd & "20" & LineEnd & StrY & LineEnd & "30" & LineEnd & StrZ & LineEnd)
+                            StrDxf?.Write("0" & vbCrLf & "POINT" & vbCrLf & "8" & vbCrLf & "0" & vbCrLf & "10" & vbCrLf & StrX & vbCrLf & "20" & vbCrLf & StrY & vbCrLf & "30" & vbCrLf & StrZ & vbCrLf)
                         Next
                     End If
-                    ProgressPercent = CInt(Math.Round((((CDbl(i) / CDbl(NumLines)) * 100.0#)), 0))
+                    ProgressPercent = CInt(Math.Round(i / NumLines * 100, 0))
                     If (ProgressPercent > ProgressLast) Then
                         ReportProgress(ProgressPercent)
                         ProgressLast = ProgressPercent
@@ -81,7 +79,7 @@ Public Class BranelorToXYZ
                         Exit For
                     End If
                 Next
-                StrDxf?.Write("0" & LineEnd & "ENDSEC" & LineEnd & "0" & LineEnd & "EOF" & LineEnd)
+                StrDxf?.Write("0" & vbCrLf & "ENDSEC" & vbCrLf & "0" & vbCrLf & "EOF" & vbCrLf)
                 If (Not e.Cancel) Then
                     e.Result = True
                 End If

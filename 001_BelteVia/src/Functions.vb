@@ -196,7 +196,7 @@ Module Functions
         Dim ZStatus As Boolean
 
         'split first time on blank lines
-        strArray1 = InputLine.Split(New Char() {CChar(" ")})
+        strArray1 = InputLine.Split(New Char() {" "c})
 
         ' Only field 7 holds coordinates. Anything after a further space is ignored.
         ParseString = strArray1(7)
@@ -568,7 +568,7 @@ Module Functions
         Dim ZStatus As Boolean
 
         'split first time on blank lines
-        strArray1 = InputLine.Split(New Char() {CChar(" ")})
+        strArray1 = InputLine.Split(New Char() {" "c})
 
         iScan.Points = New ArrayList
 

@@ -27,8 +27,8 @@ Partial Public Class MainWindow
         InitializeComponent()
         ' Red marks a path that cannot be used yet and green one that can; the two IsOk flags and
         ' these colours are kept in step.
-        BackGroundColorError = New SolidColorBrush(System.Windows.Media.Color.FromRgb(CByte(205), CByte(92), CByte(92)))
-        BackGroundColorOK = New SolidColorBrush(System.Windows.Media.Color.FromRgb(CByte(144), CByte(238), CByte(144)))
+        BackGroundColorError = New SolidColorBrush(System.Windows.Media.Color.FromRgb(205, 92, 92))
+        BackGroundColorOK = New SolidColorBrush(System.Windows.Media.Color.FromRgb(144, 238, 144))
     End Sub
 
     Private Sub MainWindow_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
@@ -104,7 +104,6 @@ Partial Public Class MainWindow
         Dim SaveFileDlg As Microsoft.Win32.SaveFileDialog
         Dim InfoIn As IO.FileInfo
         Dim DefName As String
-        Dim InitDir As String
         Dim SelInfo As IO.FileInfo
         If (IsCsvOk) Then
             InfoIn = New IO.FileInfo(SelCsv)
@@ -113,14 +112,13 @@ Partial Public Class MainWindow
         Else
             DefName = "output.xyz"
         End If
-        InitDir = LastDir
         SaveFileDlg = New Microsoft.Win32.SaveFileDialog()
         SaveFileDlg.DefaultExt = "xyz"
         SaveFileDlg.Filter = "XYZ Files (*.xyz)|*.xyz|All Files (*.*)|*.*"
         SaveFileDlg.FilterIndex = 1
         SaveFileDlg.AddExtension = True
         SaveFileDlg.FileName = DefName
-        SaveFileDlg.InitialDirectory = InitDir
+        SaveFileDlg.InitialDirectory = LastDir
         If (SaveFileDlg.ShowDialog() = True) Then
             SelInfo = New IO.FileInfo(SaveFileDlg.FileName)
             LastDir = SelInfo.DirectoryName

@@ -451,7 +451,7 @@ Public Class Scan
     ''' the origin Z: origin Z 10 and Y 1.5 give Z 8.5.
     ''' </summary>
     Private Function GetAbsoluteFromRelative(Point As Point2D) As Point3D
-        Dim p As New Point3D
+        Dim p As Point3D
         Dim a As Double
         a = JakMathLib.BearingToAngle(DegRad(iHeading + 90))
         p = RangeBearing(iOrigin, Point.X, a)
