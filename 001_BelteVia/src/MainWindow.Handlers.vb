@@ -153,8 +153,8 @@ Partial Public Class MainWindow
     End Sub
 
     ''' <summary>
-    ''' A typed output path is accepted only if it is not empty and no file exists there yet; its folder
-    ''' is not checked.
+    ''' A typed output path is accepted only if it is not empty and no file exists there yet; its
+    ''' folder is not checked.
     ''' </summary>
     Private Sub OutputFileChanged() Handles OutXyzPath.TextChanged
         If (IO.File.Exists(OutXyzPath.Text) Or OutXyzPath.Text = "") Then
